@@ -96,7 +96,7 @@ Public Class baker
     End Sub
 
     Private Sub baker_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        cbModel.SelectedItem = 0
+        cbModel.SelectedIndex = 0
         ' The delegate types, not the variable names, decide which handler is which: DetachCb
         ' wraps UserDeviceAttach and AttachCb wraps UserDeviceDetach.
         Dim DetachCb As New D_USER_ATTACH_CALLBACK(AddressOf UserDeviceAttach)
@@ -225,6 +225,13 @@ Public Class baker
             If activePage Is Nothing Then ' make sure the device still exists
                 Exit Sub
             End If
+
+            Dim Pipe As BAKER_Pipe = activePage.GetActivePipe
+            btPipeWrite_Update(Pipe)
+            btPipeRead_Update(Pipe)
+            btPipeListen_Update(Pipe)
+            btPipeReset_Update(Pipe)
+            btActiveAltSetChange_Update(activePage)
 
             SystemFlag = SystemFlag Or BIT_7
 

@@ -1,0 +1,87 @@
+''' <summary>
+''' Asks for a pipe transfer: a byte count to read or the data to write, and for the control
+''' pipe its 8 setup bytes, all in hex.
+''' </summary>
+Public Class FormTransfers
+    Inherits Form
+
+    Private ReadOnly fRead As Boolean
+    Private ReadOnly isControlPipe As Boolean
+    Friend ReadOnly txtInput As New TextBox
+    Friend ReadOnly txtSetup As New TextBox
+
+    Public Sub New(ByVal fRead As Boolean, ByVal isControlPipe As Boolean)
+        Me.fRead = fRead
+        Me.isControlPipe = isControlPipe
+        Dim btOK As New Button
+        Dim btCancel As New Button
+        AddLabel(If(fRead, "Number of bytes to read (hex):", "Data to write (hex bytes, e.g. 02 14 00):"), 12)
+        txtInput.SetBounds(12, 32, 300, 20)
+        Controls.Add(txtInput)
+        If isControlPipe Then
+            AddLabel("Setup packet (8 hex bytes):", 60)
+            txtSetup.SetBounds(12, 80, 300, 20)
+            Controls.Add(txtSetup)
+        End If
+        btOK.Text = "OK"
+        btOK.DialogResult = DialogResult.OK
+        btOK.SetBounds(156, 112, 75, 23)
+        btCancel.Text = "Cancel"
+        btCancel.DialogResult = DialogResult.Cancel
+        btCancel.SetBounds(237, 112, 75, 23)
+        Controls.Add(btOK)
+        Controls.Add(btCancel)
+        AcceptButton = btOK
+        CancelButton = btCancel
+        ClientSize = New Size(324, 147)
+        FormBorderStyle = FormBorderStyle.FixedDialog
+        MaximizeBox = False
+        MinimizeBox = False
+        StartPosition = FormStartPosition.CenterParent
+        Text = If(fRead, "Read From Pipe", "Write To Pipe")
+    End Sub
+
+    Private Sub AddLabel(ByVal text As String, ByVal top As Integer)
+        Dim lbl As New Label
+        lbl.Text = text
+        lbl.SetBounds(12, top, 300, 18)
+        Controls.Add(lbl)
+    End Sub
+
+    ''' <summary>
+    ''' Shows the dialog until what was typed is good hex or Cancel is chosen; False on Cancel.
+    ''' A read gets a buffer of the count asked, a write the bytes typed.
+    ''' </summary>
+    Public Function GetInput(ByRef dwSize As UInt32, ByRef data() As Byte, ByRef setupPacket() As Byte) As Boolean
+        Do
+            If ShowDialog() <> DialogResult.OK Then Return False
+            Dim setup() As Byte = ParseHex(txtSetup.Text)
+            Dim bytes() As Byte = ParseHex(txtInput.Text)
+            Dim count As UInt32
+            Dim inputOK As Boolean = If(fRead, UInt32.TryParse(txtInput.Text.Trim, Globalization.NumberStyles.HexNumber, Nothing, count), bytes IsNot Nothing)
+            If inputOK AndAlso Not (isControlPipe AndAlso (setup Is Nothing OrElse setup.Length <> 8)) Then
+                If fRead Then
+                    dwSize = count
+                    data = New Byte(CInt(count) - 1) {}
+                Else
+                    dwSize = CUInt(bytes.Length)
+                    data = bytes
+                End If
+                If isControlPipe Then setupPacket = setup
+                Return True
+            End If
+            MsgBox("Please fill in each field with hex digits" & If(isControlPipe, ", and 8 bytes for the setup packet.", "."), MsgBoxStyle.Exclamation, "Error")
+        Loop
+    End Function
+
+    ' The bytes of hex text such as "02 14 00" or "021400"; Nothing where it is empty or not hex.
+    Private Shared Function ParseHex(ByVal text As String) As Byte()
+        Dim digits As String = text.Replace(" ", "")
+        If digits = "" OrElse digits.Length Mod 2 = 1 Then Return Nothing
+        Dim bytes(digits.Length \ 2 - 1) As Byte
+        For i As Integer = 0 To bytes.Length - 1
+            If Not Byte.TryParse(digits.Substring(2 * i, 2), Globalization.NumberStyles.HexNumber, Nothing, bytes(i)) Then Return Nothing
+        Next
+        Return bytes
+    End Function
+End Class
