@@ -1,5 +1,4 @@
 Imports System.Linq
-Imports System.Threading
 Imports System.Reflection
 Imports baker_diag
 
@@ -16,6 +15,7 @@ Public Class Rig
     Public ReadOnly Form As baker
     Public ReadOnly Dialogs As New List(Of Form)
     Private ReadOnly answers As New Queue(Of Action(Of Form))
+    Private answered As Form
     Private WithEvents answerTimer As New System.Windows.Forms.Timer With {.Interval = 50, .Enabled = True}
 
     Public Sub New(ParamArray projectors() As String)
@@ -43,7 +43,6 @@ Public Class Rig
         Do Until condition()
             Assert.True(Date.Now < deadline, "timed out")
             Application.DoEvents()
-            Thread.Sleep(5)
         Loop
     End Sub
 
@@ -55,8 +54,11 @@ Public Class Rig
     End Sub
 
     Private Sub answerTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles answerTimer.Tick
-        Dim dlg As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal)
-        If dlg Is Nothing OrElse Dialogs.Contains(dlg) OrElse answers.Count = 0 Then Exit Sub
+        Dim dlg As Form = Application.OpenForms.Cast(Of Form).LastOrDefault(Function(f) f.Modal AndAlso f.Visible)
+        If dlg Is Nothing OrElse dlg Is answered OrElse answers.Count = 0 Then Exit Sub
+        ' A dialog can be shown again: it is answered again once it was hidden.
+        answered = dlg
+        AddHandler dlg.VisibleChanged, Sub() answered = Nothing
         Dialogs.Add(dlg)
         answers.Dequeue()(dlg)
     End Sub
@@ -82,10 +84,15 @@ Public Class Rig
                End Sub
     End Function
 
-    ' A private field of the form.
-    Public Function Field(ByVal name As String) As Object
-        Return GetType(baker).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Form)
-    End Function
+    ' A private field of the form, read or set.
+    Public Property Field(ByVal name As String) As Object
+        Get
+            Return GetType(baker).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Form)
+        End Get
+        Set(ByVal value As Object)
+            GetType(baker).GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(Form, value)
+        End Set
+    End Property
 
     ' Writes an image of the given size, byte i being i * 7 mod 251, and returns its path.
     Public Function Image(ByVal size As Integer) As String

@@ -65,7 +65,11 @@ Public Class WDU_DRIVER
         Dim bus As New Thread(
             Sub()
                 Dim folder As String = Environment.GetEnvironmentVariable("WDAPI_STUB_USB")
-                Do Until fStopped
+                Do
+                    ' Like a real bus, it takes a moment to see a device: no callback comes
+                    ' while the caller is still starting up.
+                    Thread.Sleep(100)
+                    If fStopped Then Exit Do
                     Dim files As New List(Of String)
                     If folder <> "" AndAlso Directory.Exists(folder) Then files.AddRange(Directory.GetFiles(folder))
                     For Each file As String In files
@@ -88,7 +92,6 @@ Public Class WDU_DRIVER
                             If Not fStopped Then detachCb(hDevice)
                         End If
                     Next
-                    Thread.Sleep(100)
                 Loop
             End Sub)
         bus.IsBackground = True
