@@ -308,10 +308,10 @@ Public Class baker
 
         If (WdStatus <> WD_STATUS_SUCCESS) And Not WasStopped Then
             ErrMsg(String.Format("Transfer Failed! Error {0}: {1} ", WdStatus.ToString("X"), utils.Stat2Str(WdStatus)))
-            UpdateButtons()
         Else
             TraceMsg(String.Format("{0}", DisplayHexBuffer(pipe.GetBuffer, pipe.GetBytesTransferred)))
         End If
+        UpdateButtons()
 
     End Sub
 

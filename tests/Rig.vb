@@ -67,6 +67,10 @@ Public Class Rig
         DirectCast(dlg.AcceptButton, Button).PerformClick()
     End Sub
 
+    Public Shared Sub Cancel(ByVal dlg As Form)
+        DirectCast(dlg.CancelButton, Button).PerformClick()
+    End Sub
+
     ' Picks a file in the open-file dialog.
     Public Shared Function OpenFile(ByVal fileName As String) As Action(Of Form)
         Return Sub(dlg)
@@ -106,6 +110,9 @@ Public Class Rig
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        ' Lets completions still on their way reach the form before it closes.
+        Dim drained As Date = Date.Now.AddMilliseconds(300)
+        WaitFor(Function() Date.Now > drained)
         answerTimer.Dispose()
         If Not Form.IsDisposed Then Form.btExit.PerformClick()
         Directory.Delete(Usb, True)

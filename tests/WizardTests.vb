@@ -61,7 +61,7 @@ Public Class WizardTests
         Using rig As New Rig()
             rig.Form.cbModel.SelectedIndex = 2
             Assert.True(rig.Form.btBrowse.Enabled)
-            rig.Answer(Sub(dlg) dlg.Close())
+            rig.Answer(AddressOf Rig.Cancel)
             rig.Form.btBrowse.PerformClick()
             Assert.Equal("Image Files (RenlaVik_IN2104_AZG*.img)|RenlaVik_IN2104_AZG*.img", rig.Form.OpenFileDialog1.Filter)
             rig.Form.cbModel.SelectedIndex = 0
