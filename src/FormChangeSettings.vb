@@ -10,8 +10,6 @@ Public Class FormChangeSettings
     Private ReadOnly choices As New List(Of UInt32())
 
     Public Sub New(ByVal usbDev As BAKER_Device)
-        Dim btOK As New Button
-        Dim btCancel As New Button
         For Each iface In usbDev.GetInterfaces()
             For Each setting In iface.pAlternateSettings
                 lstSettings.Items.Add(String.Format("Interface {0}, alternate setting {1}{2}", iface.bInterfaceNumber, setting.bAlternateSetting, If(setting Is iface.pActiveAltSetting, " (active)", "")))
@@ -20,23 +18,8 @@ Public Class FormChangeSettings
         Next
         lstSettings.SelectedIndex = 0
         lstSettings.SetBounds(12, 12, 300, 95)
-        btOK.Text = "OK"
-        btOK.DialogResult = DialogResult.OK
-        btOK.SetBounds(156, 112, 75, 23)
-        btCancel.Text = "Cancel"
-        btCancel.DialogResult = DialogResult.Cancel
-        btCancel.SetBounds(237, 112, 75, 23)
         Controls.Add(lstSettings)
-        Controls.Add(btOK)
-        Controls.Add(btCancel)
-        AcceptButton = btOK
-        CancelButton = btCancel
-        ClientSize = New Size(324, 147)
-        FormBorderStyle = FormBorderStyle.FixedDialog
-        MaximizeBox = False
-        MinimizeBox = False
-        StartPosition = FormStartPosition.CenterParent
-        Text = "Change active alternate setting"
+        LayOutDialog(Me, "Change active alternate setting", 324, 147, True)
     End Sub
 
     Public Function GetChosenInterface() As UInt32

@@ -13,8 +13,6 @@ Public Class FormTransfers
     Public Sub New(ByVal fRead As Boolean, ByVal isControlPipe As Boolean)
         Me.fRead = fRead
         Me.isControlPipe = isControlPipe
-        Dim btOK As New Button
-        Dim btCancel As New Button
         AddLabel(If(fRead, "Number of bytes to read (hex):", "Data to write (hex bytes, e.g. 02 14 00):"), 12)
         txtInput.SetBounds(12, 32, 300, 20)
         Controls.Add(txtInput)
@@ -23,22 +21,7 @@ Public Class FormTransfers
             txtSetup.SetBounds(12, 80, 300, 20)
             Controls.Add(txtSetup)
         End If
-        btOK.Text = "OK"
-        btOK.DialogResult = DialogResult.OK
-        btOK.SetBounds(156, 112, 75, 23)
-        btCancel.Text = "Cancel"
-        btCancel.DialogResult = DialogResult.Cancel
-        btCancel.SetBounds(237, 112, 75, 23)
-        Controls.Add(btOK)
-        Controls.Add(btCancel)
-        AcceptButton = btOK
-        CancelButton = btCancel
-        ClientSize = New Size(324, 147)
-        FormBorderStyle = FormBorderStyle.FixedDialog
-        MaximizeBox = False
-        MinimizeBox = False
-        StartPosition = FormStartPosition.CenterParent
-        Text = If(fRead, "Read From Pipe", "Write To Pipe")
+        LayOutDialog(Me, If(fRead, "Read From Pipe", "Write To Pipe"), 324, 147, True)
     End Sub
 
     Private Sub AddLabel(ByVal text As String, ByVal top As Integer)

@@ -82,7 +82,7 @@ Namespace Global.Jungo.baker_lib
         End Function
 
         Public Function DeviceDescription() As String
-            Return String.Format("VID 0x{0:X4} PID 0x{1:X4}", hDevice.VendorId, hDevice.ProductId)
+            Return String.Format("VID 0x{0:X4} PID 0x{1:X4}", WDU_DEVICE.VendorId, WDU_DEVICE.ProductId)
         End Function
 
         Public Function GetNumOfAlternateSettingsTotal() As UInt32

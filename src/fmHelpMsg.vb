@@ -6,7 +6,6 @@ Public Class fmHelpMsg
 
     Public Sub New()
         Dim lblHelp As New Label
-        Dim btOK As New Button
         lblHelp.Location = New Point(12, 12)
         lblHelp.Size = New Size(360, 130)
         lblHelp.Text = "The projector was not detected. Please check that:" & vbCrLf & _
@@ -14,17 +13,7 @@ Public Class fmHelpMsg
             "- the USB cable joins the projector to this computer," & vbCrLf & _
             "- the USB driver for the projector is installed." & vbCrLf & vbCrLf & _
             "Once the projector is detected, click Start."
-        btOK.Text = "OK"
-        btOK.DialogResult = DialogResult.OK
-        btOK.Location = New Point(150, 150)
         Controls.Add(lblHelp)
-        Controls.Add(btOK)
-        AcceptButton = btOK
-        ClientSize = New Size(384, 185)
-        FormBorderStyle = FormBorderStyle.FixedDialog
-        MaximizeBox = False
-        MinimizeBox = False
-        StartPosition = FormStartPosition.CenterParent
-        Text = "Projector not detected"
+        LayOutDialog(Me, "Projector not detected", 384, 185, False)
     End Sub
 End Class

@@ -37,8 +37,8 @@ Public Class WDU_DEVICE
     Private Const PIPE_IN As UInt32 = &H81
     Private Const FLASH_SIZE As Integer = &H410000
 
-    Public ReadOnly VendorId As UInt16 = &H1234
-    Public ReadOnly ProductId As UInt16 = &H5678
+    Public Const VendorId As UInt16 = &H1234
+    Public Const ProductId As UInt16 = &H5678
     Public ReadOnly pControlPipe As New WDU_PIPE_INFO With {.dwNumber = 0, .type = USB_PIPE_TYPE.Control, .direction = WDU_DIR.InOut, .dwMaximumPacketSize = 64}
     Public ReadOnly pInterfaces() As WDU_INTERFACE
 

@@ -73,14 +73,12 @@ Public Class WDU_DRIVER
                     Dim files As New List(Of String)
                     If folder <> "" AndAlso Directory.Exists(folder) Then files.AddRange(Directory.GetFiles(folder))
                     For Each file As String In files
-                        If Not attached.ContainsKey(file) Then
+                        If Not attached.ContainsKey(file) AndAlso (vendorId = 0 OrElse vendorId = WDU_DEVICE.VendorId) AndAlso (productId = 0 OrElse productId = WDU_DEVICE.ProductId) Then
                             Dim hDevice As New WDU_DEVICE
-                            If (vendorId = 0 OrElse vendorId = hDevice.VendorId) AndAlso (productId = 0 OrElse productId = hDevice.ProductId) Then
-                                SyncLock attached
-                                    attached.Add(file, hDevice)
-                                End SyncLock
-                                If Not fStopped Then attachCb(hDevice)
-                            End If
+                            SyncLock attached
+                                attached.Add(file, hDevice)
+                            End SyncLock
+                            If Not fStopped Then attachCb(hDevice)
                         End If
                     Next
                     For Each file As String In New List(Of String)(attached.Keys)
