@@ -44,6 +44,7 @@ Public Class DeviceTabPage
     ' Makes item index of the pipe list the active pipe; False where there is no such item.
     Public Function SetPipeListView(ByVal index As Integer) As Boolean
         If index >= lvPipes.Items.Count Then Return False
+        activePipe = usbDev.GetPipes()(index)
         lvPipes.Items(index).Selected = True
         Return True
     End Function

@@ -48,7 +48,9 @@ Public Class WizardTests
             rig.WaitFor(Function() tabs.TabCount = 1)
             rig.Plug("b")
             rig.WaitFor(Function() tabs.TabCount = 2)
-            Dim second As DeviceTabPage = tabs.TabPages(1)
+            tabs.SelectedIndex = 1
+            Dim second As DeviceTabPage = rig.Form.GetActiveTab()
+            Assert.Equal(0UI, second.GetActivePipeNum())
             rig.Unplug("a")
             rig.WaitFor(Function() tabs.TabCount = 1)
             Assert.Same(second, tabs.TabPages(0))
