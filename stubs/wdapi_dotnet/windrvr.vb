@@ -3,7 +3,6 @@
 ' the WinDriver USB API's, and a simulated USB bus: each file in the folder named by the
 ' environment variable WDAPI_STUB_USB is one plugged-in projector (Projector.vb). The licence
 ' string is handed on as it is; nothing here checks or grants a licence.
-Imports System.IO
 
 Public Module windrvr
     Public Const WD_STATUS_SUCCESS As UInt32 = 0
