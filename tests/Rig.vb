@@ -115,5 +115,16 @@ Public Class Rig
         answerTimer.Dispose()
         If Not Form.IsDisposed Then Form.btExit.PerformClick()
         Directory.Delete(Usb, True)
+        For Each dlg As Form In Dialogs
+            dlg.Dispose()
+        Next
+        Collect()
+    End Sub
+
+    ' Runs the finalizers now, while this thread waits: Mono's libgdiplus may crash when a
+    ' finalizer frees drawing objects while the form paints.
+    Public Shared Sub Collect()
+        GC.Collect()
+        GC.WaitForPendingFinalizers()
     End Sub
 End Class

@@ -26,6 +26,7 @@ Public Class WizardTests
                         For i As Integer = 1 To 100
                             tick.Invoke(rig.Form, {Nothing, EventArgs.Empty})
                         Next
+                        Rig.Collect()
                         Return CByte(rig.Field("DownLoadStatus")) = 0
                     End Function, 300)
     End Sub
