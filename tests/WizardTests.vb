@@ -119,6 +119,8 @@ Public Class WizardTests
             Browse(rig, rig.Image(&H104000))
             rig.Answer(AddressOf Rig.Accept, AddressOf Rig.Accept)
             rig.Form.btStart.PerformClick()
+            ' Hidden, the form skips some 40000 repaints that Mono's libgdiplus may not survive.
+            rig.Form.Hide()
             RunUpdate(rig)
             Assert.Equal("Download complete .", rig.Form.tbStatus.Text)
             Assert.Equal({"IMPORTANT-PLEASE READ!", "Update Successful"}, rig.Dialogs.Skip(1).Select(Function(d) d.Text))
