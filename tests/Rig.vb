@@ -15,6 +15,7 @@ Public Class Rig
     Public ReadOnly Dialogs As New List(Of Form)
     Private ReadOnly answers As New Queue(Of Action(Of Form))
     Private answered As Form
+    Private ReadOnly images As New List(Of String)
     Private WithEvents answerTimer As New System.Windows.Forms.Timer With {.Interval = 50, .Enabled = True}
 
     Public Sub New(ParamArray projectors() As String)
@@ -105,6 +106,7 @@ Public Class Rig
         Next
         Dim fileName As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & ".img")
         File.WriteAllBytes(fileName, bytes)
+        images.Add(fileName)
         Return fileName
     End Function
 
@@ -115,6 +117,7 @@ Public Class Rig
         answerTimer.Dispose()
         If Not Form.IsDisposed Then Form.btExit.PerformClick()
         Directory.Delete(Usb, True)
+        images.ForEach(AddressOf File.Delete)
         For Each dlg As Form In Dialogs
             dlg.Dispose()
         Next
