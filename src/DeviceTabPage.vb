@@ -10,7 +10,7 @@ Public Class DeviceTabPage
     Private ReadOnly mainForm As baker
     Private ReadOnly usbDev As BAKER_Device
     Private activePipe As BAKER_Pipe
-    Private WithEvents lvPipes As New ListView
+    Friend WithEvents lvPipes As New ListView
 
     Public Sub New(ByVal mainForm As baker, ByVal usbDev As BAKER_Device)
         MyBase.New(usbDev.DeviceDescription)
@@ -57,10 +57,13 @@ Public Class DeviceTabPage
             lvPipes.Items.Add(New ListViewItem(New String() {"0x" & Hex(info.dwNumber), info.type.ToString, info.direction.ToString, info.dwMaximumPacketSize.ToString}))
         Next
         SetPipeListView(0)
+        If Parent IsNot Nothing Then mainForm.UpdateButtons()
     End Sub
 
     Private Sub lvPipes_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles lvPipes.SelectedIndexChanged
         If lvPipes.SelectedIndices.Count = 0 Then Exit Sub
+        ' SetPipeListView made its pipe active already: only a pipe the user picks updates the buttons.
+        If usbDev.GetPipes()(lvPipes.SelectedIndices(0)) Is activePipe Then Exit Sub
         activePipe = usbDev.GetPipes()(lvPipes.SelectedIndices(0))
         mainForm.UpdateButtons()
     End Sub

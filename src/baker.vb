@@ -211,6 +211,7 @@ Public Class baker
             Me.Invoke(d)
         Else
             If tabDevices.TabCount = 0 Then
+                SystemFlag = SystemFlag And Not BIT_7
                 llInfo.Visible = False
                 DisableButtons()
                 Exit Sub

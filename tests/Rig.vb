@@ -79,13 +79,22 @@ Public Class Rig
                End Sub
     End Function
 
-    ' Types into the boxes of a FormTransfers dialog and presses OK.
+    ' Types into the boxes of a FormTransfers dialog, the setup packet's where there is one, and
+    ' presses OK.
     Public Shared Function Transfer(ByVal input As String, Optional ByVal setup As String = "") As Action(Of Form)
         Return Sub(dlg)
-                   DirectCast(dlg, FormTransfers).txtInput.Text = input
-                   DirectCast(dlg, FormTransfers).txtSetup.Text = setup
+                   Dim boxes = dlg.Controls.OfType(Of TextBox)().ToList()
+                   boxes(0).Text = input
+                   If boxes.Count > 1 Then boxes(1).Text = setup
                    Accept(dlg)
                End Sub
+    End Function
+
+    ' Picks a pipe in the active device tab's list, as the user does.
+    Public Function Choose(ByVal index As Integer) As DeviceTabPage
+        Dim tab As DeviceTabPage = Form.GetActiveTab()
+        tab.lvPipes.Items(index).Selected = True
+        Return tab
     End Function
 
     ' A private field of the form, read or set.
@@ -121,13 +130,5 @@ Public Class Rig
         For Each dlg As Form In Dialogs
             dlg.Dispose()
         Next
-        Collect()
-    End Sub
-
-    ' Runs the finalizers now, while this thread waits: Mono's libgdiplus may crash when a
-    ' finalizer frees drawing objects while the form paints.
-    Public Shared Sub Collect()
-        GC.Collect()
-        GC.WaitForPendingFinalizers()
     End Sub
 End Class

@@ -20,14 +20,17 @@ Public Class WizardTests
     End Sub
 
     ' Runs Timer1_Tick's state machine, as its timer does but faster, until it is idle again.
+    ' Until then Start stays locked and the status tells the step.
     Private Shared Sub RunUpdate(ByVal rig As Rig)
         Dim tick As MethodInfo = GetType(baker).GetMethod("Timer1_Tick", BindingFlags.NonPublic Or BindingFlags.Instance)
         rig.WaitFor(Function()
                         For i As Integer = 1 To 100
                             tick.Invoke(rig.Form, {Nothing, EventArgs.Empty})
                         Next
-                        Rig.Collect()
-                        Return CByte(rig.Field("DownLoadStatus")) = 0
+                        If CByte(rig.Field("DownLoadStatus")) = 0 Then Return True
+                        Assert.False(rig.Form.btStart.Enabled)
+                        Assert.Matches("^(Erasing|Downloaded|Verifying)", rig.Form.tbStatus.Text)
+                        Return False
                     End Function, 300)
     End Sub
 
@@ -56,6 +59,11 @@ Public Class WizardTests
             rig.WaitFor(Function() tabs.TabCount = 1)
             Assert.Same(second, tabs.TabPages(0))
             Assert.Equal("1", rig.Form.lblNumDevices.Text)
+            rig.Unplug("b")
+            rig.WaitFor(Function() tabs.TabCount = 0)
+            Browse(rig, rig.Image(&H100000))
+            Assert.Equal("Projector not detected. ", rig.Form.tbStatus.Text)
+            Assert.False(rig.Form.btStart.Enabled)
         End Using
     End Sub
 
@@ -119,8 +127,6 @@ Public Class WizardTests
             Browse(rig, rig.Image(&H104000))
             rig.Answer(AddressOf Rig.Accept, AddressOf Rig.Accept)
             rig.Form.btStart.PerformClick()
-            ' Hidden, the form skips some 40000 repaints that Mono's libgdiplus may not survive.
-            rig.Form.Hide()
             RunUpdate(rig)
             Assert.Equal("Download complete .", rig.Form.tbStatus.Text)
             Assert.Equal({"IMPORTANT-PLEASE READ!", "Update Successful"}, rig.Dialogs.Skip(1).Select(Function(d) d.Text))
@@ -164,10 +170,8 @@ Public Class WizardTests
     Public Sub BothExitButtonsCloseAndEndPendingTransfers()
         For Each exitButton As Func(Of baker, Button) In {Function(f As baker) f.btExit, Function(f As baker) f.Button3}
             Using rig As New Rig("projector")
-                Dim tab As DeviceTabPage = rig.Form.GetActiveTab()
-                tab.SetPipeListView(1)
+                Dim pipe = rig.Choose(1).GetActivePipe()
                 rig.Form.btPipeListen.PerformClick()
-                Dim pipe = tab.GetActivePipe()
                 Assert.True(pipe.IsInUse())
                 exitButton(rig.Form).PerformClick()
                 Assert.True(rig.Form.IsDisposed)
