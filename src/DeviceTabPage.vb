@@ -62,9 +62,10 @@ Public Class DeviceTabPage
 
     Private Sub lvPipes_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles lvPipes.SelectedIndexChanged
         If lvPipes.SelectedIndices.Count = 0 Then Exit Sub
+        Dim pipe As BAKER_Pipe = usbDev.GetPipes()(lvPipes.SelectedIndices(0))
         ' SetPipeListView made its pipe active already: only a pipe the user picks updates the buttons.
-        If usbDev.GetPipes()(lvPipes.SelectedIndices(0)) Is activePipe Then Exit Sub
-        activePipe = usbDev.GetPipes()(lvPipes.SelectedIndices(0))
+        If pipe Is activePipe Then Exit Sub
+        activePipe = pipe
         mainForm.UpdateButtons()
     End Sub
 End Class
