@@ -227,12 +227,7 @@ Public Class baker
                 Exit Sub
             End If
 
-            Dim Pipe As BAKER_Pipe = activePage.GetActivePipe
-            btPipeWrite_Update(Pipe)
-            btPipeRead_Update(Pipe)
-            btPipeListen_Update(Pipe)
-            btPipeReset_Update(Pipe)
-            btActiveAltSetChange_Update(activePage)
+            UpdatePipeButtons(activePage)
 
             SystemFlag = SystemFlag Or BIT_7
 
@@ -248,6 +243,16 @@ Public Class baker
 #End Region
 
 #Region " Pipe Transfer Utilities "
+
+    ' Sets the pipe buttons for the active pipe of activePage, the tab on show.
+    Private Sub UpdatePipeButtons(ByVal activePage As DeviceTabPage)
+        Dim Pipe As BAKER_Pipe = activePage.GetActivePipe
+        btPipeWrite_Update(Pipe)
+        btPipeRead_Update(Pipe)
+        btPipeListen_Update(Pipe)
+        btPipeReset_Update(Pipe)
+        btActiveAltSetChange_Update(activePage)
+    End Sub
 
     Private Sub btPipeWrite_Update(ByVal Pipe As BAKER_Pipe)
         btPipeWrite.Enabled = Not Pipe.IsPipeDirectionIn
@@ -309,6 +314,7 @@ Public Class baker
 
         If (WdStatus <> WD_STATUS_SUCCESS) And Not WasStopped Then
             ErrMsg(String.Format("Transfer Failed! Error {0}: {1} ", WdStatus.ToString("X"), utils.Stat2Str(WdStatus)))
+            pipe.SetContiguous(False) ' a failed read ends the listen
         Else
             TraceMsg(String.Format("{0}", DisplayHexBuffer(pipe.GetBuffer, pipe.GetBytesTransferred)))
         End If
@@ -891,6 +897,7 @@ Public Class baker
                 btBrowse.Enabled = True
                 Button3.Enabled = True
                 cbModel.Enabled = True
+                UpdatePipeButtons(activePage)
                 ' Back to idle until Start arms the machine again.
                 DownLoadStatus = 0
         End Select

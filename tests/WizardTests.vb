@@ -131,6 +131,8 @@ Public Class WizardTests
             Assert.Equal("Download complete .", rig.Form.tbStatus.Text)
             Assert.Equal({"IMPORTANT-PLEASE READ!", "Update Successful"}, rig.Dialogs.Skip(1).Select(Function(d) d.Text))
             Assert.True(rig.Form.btStart.Enabled AndAlso rig.Form.cbModel.Enabled)
+            ' The buttons follow the update's last pipe, 0x81, though the user had the control pipe.
+            Assert.True(rig.Form.btPipeListen.Enabled AndAlso rig.Form.btPipeRead.Enabled AndAlso Not rig.Form.btPipeWrite.Enabled)
         End Using
     End Sub
 
