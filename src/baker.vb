@@ -601,6 +601,8 @@ Public Class baker
     Private Sub cbModel_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cbModel.SelectedIndexChanged
         ' After the first choice, the list can no longer be typed into.
         cbModel.DropDownStyle = ComboBoxStyle.DropDownList
+        ' Any new choice drops the loaded image, so UpdateButtons leaves Start off.
+        SystemFlag = SystemFlag And Not BIT_6
 
         'on model selection:
         If cbModel.SelectedItem <> "Select ..." Then
@@ -684,6 +686,10 @@ Public Class baker
     Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         Dim activePage As DeviceTabPage
         activePage = GetActiveTab()
+        If activePage Is Nothing Then ' the projector was unplugged: the update is dropped until Start
+            DownLoadStatus = 0
+            Exit Sub
+        End If
 
         ' States 4, 7 and 8 reuse the values of FlaseErase, FlashDownload and FlashCheckSum.
         ' The value 10 is used only as a state here.
@@ -713,8 +719,8 @@ Public Class baker
 
                 ' Erase steps 0 to 3 start at 0x8000, 0xA000, 0xC000 and 0xE000; later steps
                 ' go one 64 KB block at a time from 0x10000. For FileSize 0x110000 the maximum
-                ' is 16 + 4 = 20.
-                ProgressBar1.Maximum = ((FileSize - &H10000) / &H10000) + 4
+                ' is 16 + 3 = 19, the step that erases the image's last block at 0x100000.
+                ProgressBar1.Maximum = ((FileSize - &H10000) / &H10000) + 3
                 ProgressBar1.Minimum = 0
                 DownLoadCtr = 0
                 DownLoadStatus = FlaseErase

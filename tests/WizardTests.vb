@@ -1,5 +1,6 @@
 Imports System.Reflection
 Imports baker_diag
+Imports Jungo.baker_lib
 
 Public Class WizardTests
     ' The byte sum of an image made by Rig.Image, from offset 0x8000.
@@ -89,6 +90,10 @@ Public Class WizardTests
             Assert.Equal(&H110000, rig.Field("FileSize"))
             Assert.True(rig.Form.btStart.Enabled)
             Assert.Equal("Ready to start update. Click Start above.", rig.Form.tbStatus.Text)
+            ' Another model drops the image: picking a pipe leaves Start off.
+            rig.Form.cbModel.SelectedIndex = 2
+            rig.Choose(1)
+            Assert.False(rig.Form.btStart.Enabled)
         End Using
     End Sub
 
@@ -125,10 +130,15 @@ Public Class WizardTests
     Public Sub StartUpdatesTheProjectorAndVerifiesItsChecksum()
         Using rig As New Rig("projector")
             Browse(rig, rig.Image(&H104000))
+            ' The projector's flash past the padded image, at 0x110000, is not erased.
+            Dim hDevice As Object = GetType(BAKER_Device).GetField("hDevice", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(rig.Form.GetActiveTab().GetUsbDev())
+            Dim flash() As Byte = hDevice.GetType().GetField("flash", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(hDevice)
+            flash(&H110000) = 0
             rig.Answer(AddressOf Rig.Accept, AddressOf Rig.Accept)
             rig.Form.btStart.PerformClick()
             RunUpdate(rig)
             Assert.Equal("Download complete .", rig.Form.tbStatus.Text)
+            Assert.Equal(0, flash(&H110000))
             Assert.Equal({"IMPORTANT-PLEASE READ!", "Update Successful"}, rig.Dialogs.Skip(1).Select(Function(d) d.Text))
             Assert.True(rig.Form.btStart.Enabled AndAlso rig.Form.cbModel.Enabled)
             ' The buttons follow the update's last pipe, 0x81, though the user had the control pipe.
