@@ -97,11 +97,9 @@ Public Class baker
 
     Private Sub baker_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         cbModel.SelectedIndex = 0
-        ' The delegate types, not the variable names, decide which handler is which: DetachCb
-        ' wraps UserDeviceAttach and AttachCb wraps UserDeviceDetach.
-        Dim DetachCb As New D_USER_ATTACH_CALLBACK(AddressOf UserDeviceAttach)
-        Dim AttachCb As New D_USER_DETACH_CALLBACK(AddressOf UserDeviceDetach)
-        uDevManager = New BAKER_DeviceManager(DetachCb, AttachCb, Convert.ToUInt16(DEFAULT_VENDOR_ID), Convert.ToUInt16(DEFAULT_PRODUCT_ID), DEFAULT_DRIVER_NAME, DEFAULT_LICENSE_STRING)
+        Dim AttachCb As New D_USER_ATTACH_CALLBACK(AddressOf UserDeviceAttach)
+        Dim DetachCb As New D_USER_DETACH_CALLBACK(AddressOf UserDeviceDetach)
+        uDevManager = New BAKER_DeviceManager(AttachCb, DetachCb, DEFAULT_VENDOR_ID, DEFAULT_PRODUCT_ID, DEFAULT_DRIVER_NAME, DEFAULT_LICENSE_STRING)
         UpdateButtons()
     End Sub
 
