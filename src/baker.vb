@@ -22,14 +22,14 @@ Public Class baker
     Private Delegate Sub D_DETACH_GUI_CALLBACK(ByVal pDev As BAKER_Device)
 
     ''' <summary>
-    ''' Command codes. Each one indexes the length table in GetImageInput. FlaseErase,
+    ''' Command codes. Each one indexes the length table in GetImageInput. FlashErase,
     ''' FlashDownload and FlashCheckSum also serve as Timer1_Tick states.
     ''' </summary>
     Private Const ReadStatus As Byte = 0
     Private Const UnlockFirst As Byte = 1
     Private Const UnlockSecond As Byte = 2
     Private Const StartAddr As Byte = 3
-    Private Const FlaseErase As Byte = 4
+    Private Const FlashErase As Byte = 4
     Private Const ProgramMode As Byte = 5
     Private Const FlashSize As Byte = 6
     Private Const FlashDownload As Byte = 7
@@ -689,7 +689,7 @@ Public Class baker
             Exit Sub
         End If
 
-        ' States 4, 7 and 8 reuse the values of FlaseErase, FlashDownload and FlashCheckSum.
+        ' States 4, 7 and 8 reuse the values of FlashErase, FlashDownload and FlashCheckSum.
         ' The value 10 is used only as a state here.
         Select Case (DownLoadStatus)
             Case (10)
@@ -721,14 +721,14 @@ Public Class baker
                 ProgressBar1.Maximum = ((FileSize - &H10000) / &H10000) + 3
                 ProgressBar1.Minimum = 0
                 DownLoadCtr = 0
-                DownLoadStatus = FlaseErase
+                DownLoadStatus = FlashErase
                 BuffCtr = &H8000
                 ' This is the number of bytes from 0x8000 to the end of the padded image, e.g.
                 ' 0x108000 for FileSize 0x110000. EraseData sends it as the flash size with
                 ' every erase step.
                 SetFlashSize = FileSize - &H8000
 
-            Case (FlaseErase)
+            Case (FlashErase)
                 ' DownLoadCtr counts erase steps here, and becomes a byte offset in the
                 ' download state.
                 If (DownLoadCtr <= ProgressBar1.Maximum) Then
@@ -1115,7 +1115,7 @@ Public Class baker
                     m_buffer(10) = GetHexChar(Microsoft.VisualBasic.Right(stemp, 2))
 
                 'Command Type 04 - Erases Flash in multiples of 64Kbyte blocks
-                Case FlaseErase
+                Case FlashErase
 
                     tbStatus.Text = "Erasing Address 0x" & Hex(BuffCtr) & " ."
                     tbStatus.Refresh()
@@ -1318,7 +1318,7 @@ Public Class baker
             UsbReadWrite(True)
         End If
         If activePage.SetPipeListView(2) Then 'write
-            CommandVal = FlaseErase
+            CommandVal = FlashErase
             UsbReadWrite(False)
         End If
         If activePage.SetPipeListView(1) Then 'read
