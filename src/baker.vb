@@ -215,11 +215,6 @@ Public Class baker
                 Exit Sub
             End If
 
-            Dim CurrentTab As DeviceTabPage = GetActiveTab()
-            If CurrentTab Is Nothing Then
-                Exit Sub
-            End If
-
             Dim activePage As DeviceTabPage = GetActiveTab()
             If activePage Is Nothing Then ' make sure the device still exists
                 Exit Sub
@@ -286,7 +281,7 @@ Public Class baker
 
     Public Sub btActiveAltSetChange_Update(ByVal activePage As DeviceTabPage)
         Dim numOfAlternates As UInt32 = activePage.GetUsbDev.GetNumOfAlternateSettingsTotal
-        btActiveAltSetChange.Enabled = (Convert.ToInt32(numOfAlternates)) > 1 AndAlso Not activePage.GetUsbDev.IsDeviceTransferring
+        btActiveAltSetChange.Enabled = numOfAlternates > 1 AndAlso Not activePage.GetUsbDev.IsDeviceTransferring
     End Sub
 
     ' Transfer completion routine, responsible for both read ahead and non- 
@@ -329,11 +324,10 @@ Public Class baker
 
         Dim tData() As Byte = Nothing
         Dim tCount As UInt32 = 0
-        Dim transferTime As UInt32 = CType(TIME_OUT, UInt32)
+        Dim transferTime As UInt32 = TIME_OUT
         Dim dwOptions As UInt32 = 0
-        Dim bDev As BAKER_Device = DeviceTabPage.GetUsbDev()
         Dim p As BAKER_Pipe = DeviceTabPage.GetActivePipe
-        Dim transferCtr As UInt32 = DeviceTabPage.GetActivePipeNum
+        Dim pipeNum As UInt32 = DeviceTabPage.GetActivePipeNum
         Dim IsControlPipe As Boolean = p.IsControlPipe
         Dim inputDlg As FormTransfers = New FormTransfers(fRead, IsControlPipe)
         Dim buffer(7) As Byte
@@ -348,7 +342,7 @@ Public Class baker
         Else
             RW_str = "writing to"
         End If
-        TraceMsg(String.Format("began {0} {1} pipe number 0x{2:X}", RW_str, DeviceTabPage.GetUsbDev.DeviceDescription, transferCtr))
+        TraceMsg(String.Format("began {0} {1} pipe number 0x{2:X}", RW_str, DeviceTabPage.GetUsbDev.DeviceDescription, pipeNum))
 
         ' Control pipe transfers run synchronously and report at once; other pipes report
         ' through the callback.
@@ -425,7 +419,7 @@ Public Class baker
             Dim dwOptions As UInt32 = 0
             Pipe.SetContiguous(True)
             TraceMsg(String.Format("began listening to {0} pipe number 0x{1:X}", activePage.GetUsbDev.DeviceDescription, Pipe.GetPipeNum()))
-            Pipe.UsbPipeTransferAsync(True, dwOptions, CType(TIME_OUT, UInt32), completionCb)
+            Pipe.UsbPipeTransferAsync(True, dwOptions, TIME_OUT, completionCb)
         End If
 
         UpdateButtons()
@@ -917,15 +911,12 @@ Public Class baker
         DeviceTabPage = GetActiveTab()
 
         Dim Pipe As BAKER_Pipe = DeviceTabPage.GetActivePipe
-        Dim IsControlPipe As Boolean = Pipe.IsControlPipe
         Dim tCount As UInt32 = 0
         Dim tData() As Byte = Nothing
-        Dim inputDlg As FormTransfers = New FormTransfers(fRead, IsControlPipe)
         Dim buffer(7) As Byte
         Dim dwOptions As UInt32 = 0
         Dim BytesTransferredSync As UInt32
-        Dim completionCb As New D_USER_TRANSFER_COMPLETION(AddressOf TransferCompletion)
-        Dim TransferTime As UInt32 = CType(TIME_OUT, UInt32)
+        Dim TransferTime As UInt32 = TIME_OUT
 
         If fRead Then
             tCount = 20
@@ -939,7 +930,6 @@ Public Class baker
         Pipe.UsbPipeTransfer(fRead, dwOptions, tData, tCount, BytesTransferredSync, buffer, TransferTime)
 
         If fRead Then
-            ReDim m_buffer(20)
             ' m_buffer now refers to the reply array itself.
             m_buffer = tData
         End If
@@ -1288,7 +1278,7 @@ Public Class baker
                     m_buffer(11) = &H70
 
             End Select
-            dwBuffSize = CType(dwSize, UInt32)
+            dwBuffSize = dwSize
             buffer = m_buffer
         End If
         Return True
