@@ -75,10 +75,7 @@ Public Class baker
     Private DownLoadSize As Byte
     Private DownLoadSizeCtr As Byte
     Private dwSize As Long
-    Private UpdataFlag As Integer
     Private FileString As String
-    Private GetVidVal As UShort
-    Private GetPidVal As UShort
 
     <STAThread()> _
     Shared Sub Main()
@@ -504,7 +501,6 @@ Public Class baker
         Dim iChecksum As Long
         Dim astr As String
         Dim ctr As Long
-        Dim tempFilter As String
         Dim xFile As String
         Dim binD As System.IO.BinaryReader
         Dim analysis() As Byte
@@ -514,8 +510,7 @@ Public Class baker
 
 
         ' Limits the dialog to .img files whose names start with the selected model's prefix.
-        tempFilter = "Image Files (" & FileString & "*.img)|" & FileString & "*.img"
-        OpenFileDialog1.Filter = tempFilter
+        OpenFileDialog1.Filter = "Image Files (" & FileString & "*.img)|" & FileString & "*.img"
         If OpenFileDialog1.ShowDialog() = DialogResult.OK Then
             If OpenFileDialog1.FileNames.Length > 0 Then
                 tbFileName.Text = OpenFileDialog1.FileName
@@ -605,8 +600,7 @@ Public Class baker
             tbFileName.Text = "C:\"
             tbCheck.Text = ""
 
-            Dim tempItem As String = cbModel.SelectedItem.ToString
-            Select Case (tempItem)
+            Select Case (cbModel.SelectedItem.ToString)
                 Case "RenlaVik IN2102 (AZFxxxxxxxxx)"
                     FileString = "RenlaVik_IN2102_AZF"
                 Case "RenlaVik IN2104 (AZGxxxxxxxxx)"
