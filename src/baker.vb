@@ -153,7 +153,7 @@ Public Class baker
 #Region " Device State and Script Processing "
 
     ' Closing the form, updating the GUI and removing externally added code 
-    Private Sub baker_Closing(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Closed
+    Private Sub baker_Closed(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Closed
         'Creae a temporary label to inform the user to wait
         Dim wait As New Label
         wait.Text = "Please wait untill " + APP_NAME + "." + System.Environment.NewLine + "shuts down..."
